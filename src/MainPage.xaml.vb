@@ -149,8 +149,8 @@ Public NotInheritable Class MainPage
         Dim uploadFileName As String = date1.ToString("yyyyMMddHHmmss") & ".jpg"
 
         validUriFrom =
-            String.Format("ユーザーのサーバー名/ImageFileUpload/Default.aspx?filename={0}",
-                          uploadFileName)
+            String.Format("{0}/ImageFileUpload/Default.aspx?filename={1}",
+                          Application.Current.Resources("ServerName"), uploadFileName)
         dummyTextBox.Text = uploadFileName
 
         Dim folder As StorageFolder = Await KnownFolders.PicturesLibrary _
