@@ -160,11 +160,14 @@ Public NotInheritable Class MainPage
 
         Dim uploader As BackgroundUploader = New BackgroundUploader()
 
-        'サーバーログインのアカウントとパスワードを設定　
-        Dim cred = New Windows.Security.Credentials.PasswordCredential
-        cred.Password = "サーバーにアクセスするパスワード" 'パスワードを入力する。
-        cred.UserName = "ユーザー名" 'ユーザー名を入力する。
-        uploader.ServerCredential = cred
+        'サーバーログインのアカウントとパスワードは、資格情報保管ボックスにサーバー名で保存したものを設定
+        For Each cred As Windows.Security.Credentials.PasswordCredential In
+                New Windows.Security.Credentials.PasswordVault().RetrieveAll()
+            If cred.Resource = CStr(Application.Current.Resources("ServerName")) Then
+                cred.RetrievePassword()
+                uploader.ServerCredential = cred
+            End If
+        Next
         'アップロード方法の設定　POST
         uploader.Method = "POST"
 
