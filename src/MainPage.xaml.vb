@@ -117,6 +117,7 @@ Public NotInheritable Class MainPage
             ' The message shown after an upload is hidden again on the next selection.
             messageTextBlock.Visibility = Visibility.Collapsed
             Index = GridView1.SelectedIndex
+            uploadButton.IsEnabled = False
 
             Dim myPicturesLibrary As StorageFolder = KnownFolders.PicturesLibrary
             Dim folder As StorageFolder = Await myPicturesLibrary.CreateFolderAsync("PhotoImage", CreationCollisionOption.OpenIfExists)
@@ -125,15 +126,16 @@ Public NotInheritable Class MainPage
             Dim bi As New BitmapImage()
             ' Index is the gallery's selected position and is assumed to match the order
             ' GetFilesAsync returns now. SelectedIndex is -1 when the gallery is cleared, so
-            ' this line throws and the empty Catch leaves the preview and upload button as
-            ' they were.
-            bi.SetSource(Await myPictureFiles(Index).OpenReadAsync())
+            ' this line throws, and the Catch clears the preview with upload left disabled.
+            Using stream As Windows.Storage.Streams.IRandomAccessStream = Await myPictureFiles(Index).OpenReadAsync()
+                Await bi.SetSourceAsync(stream)
+            End Using
             Image1.Source = bi '画像を表示
 
             ' Upload is enabled only after the selected photo has loaded.
             uploadButton.IsEnabled = True
         Catch
-
+            Image1.Source = Nothing
         End Try
 
     End Sub
