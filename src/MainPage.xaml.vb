@@ -63,11 +63,17 @@ Public NotInheritable Class MainPage
     Protected Overrides Async Sub OnNavigatedTo(e As Navigation.NavigationEventArgs)
 
         ' Capture must be initialized before the preview starts and before PhotoSave can
-        ' capture.
-        Await myMediaCapture.InitializeAsync()
+        ' capture. Without a camera, or with access denied, the countdown button is disabled
+        ' and the gallery still loads.
+        Try
+            Await myMediaCapture.InitializeAsync()
 
-        CaptureElement1.Source = myMediaCapture
-        Await myMediaCapture.StartPreviewAsync() '画像を表示
+            CaptureElement1.Source = myMediaCapture
+            Await myMediaCapture.StartPreviewAsync() '画像を表示
+        Catch ex As Exception
+            Button1.IsEnabled = False
+            TextBlock1.Text = ex.Message
+        End Try
 
         AddPhoto() '写真を載せる
 
