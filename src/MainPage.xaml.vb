@@ -88,7 +88,10 @@ Public NotInheritable Class MainPage
 
         For Each file As IStorageFile In Me.myPictureFiles
             Dim bi As New BitmapImage()
-            bi.SetSource(Await file.OpenSequentialReadAsync()) 'ファイルを直列に開く
+            ' The stream is closed once the image has loaded.
+            Using stream As Windows.Storage.Streams.IRandomAccessStream = Await file.OpenReadAsync()
+                Await bi.SetSourceAsync(stream)
+            End Using
             Dim image As New Image() With {
                              .Width = 320.0,
                              .Height = 240.0,
