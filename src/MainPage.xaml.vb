@@ -189,7 +189,13 @@ Public NotInheritable Class MainPage
         Dim uploadop As UploadOperation = uploader.CreateUpload(uri, myPicture)
 
         '■実行(アップロード)
-        Await uploadop.StartAsync()
+        ' A failed upload shows its reason and adds nothing to the list.
+        Try
+            Await uploadop.StartAsync()
+        Catch ex As Exception
+            TextBlock1.Text = ex.Message
+            Return
+        End Try
 
         ''XMLファイルを編集する部分
         Dim xmlFilefolder As StorageFile = Await KnownFolders.
