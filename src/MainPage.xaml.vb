@@ -47,10 +47,9 @@ Public NotInheritable Class MainPage
     End Sub
 
     Private Sub MediaElement1_MediaEnded(sender As Object, e As RoutedEventArgs) Handles MediaElement1.MediaEnded
-        Dim p As TimeSpan = New TimeSpan(0, 0, 0)
         TextBlock1.Text = "保存しました。"
         ' Rewinding lets the next Play start the sound from the beginning.
-        MediaElement1.Position = p
+        MediaElement1.Position = TimeSpan.Zero
         ' AddPhoto appends every file in the folder, so the old items are cleared first to
         ' avoid duplicates. The gallery refreshes when the sound ends, not when the save
         ' finishes.
