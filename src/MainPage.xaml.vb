@@ -197,9 +197,8 @@ Public NotInheritable Class MainPage
         End Try
 
         ''XMLファイルを編集する部分
-        Dim xmlFilefolder As StorageFile = Await KnownFolders.
+        Dim xmlFile As StorageFile = Await KnownFolders.
             DocumentsLibrary.GetFileAsync("ImageFileList.xml")
-        Dim xmlFile = xmlFilefolder
 
         Dim loadSettings As XmlLoadSettings = New XmlLoadSettings
         ' DTDs are allowed, but external resources are not resolved.
